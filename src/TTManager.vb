@@ -213,6 +213,7 @@ Public Class TTManager
                 TrayIcon.Text = "TekTape Service is being started."
                 If IsAdministrator() = True Then
                     ServiceController.Start()
+                    OldStat = ServiceProcess.ServiceControllerStatus.StartPending
                 Else
                     Operation("Start")
                 End If
