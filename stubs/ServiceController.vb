@@ -1,7 +1,8 @@
 ' Stand-in for System.ServiceProcess.ServiceController, whose Windows service control manager
 ' Mono lacks on Linux. An installed service is a file named after the service, holding its
-' status (Running or Stopped), in the folder that the environment variable SCM_STUB_DIR names,
-' so that every process sees the same state. A service with no file is not installed.
+' status, in the folder that the environment variable SCM_STUB_DIR names, so that every process
+' sees the same state. A service with no file is not installed. Start and Stop leave the service
+' StartPending or StopPending, and it has become Running or Stopped by the next look after that.
 Imports System.IO
 
 Namespace System.ServiceProcess
@@ -29,14 +30,19 @@ Namespace System.ServiceProcess
 
         Public Sub Refresh()
             CurrentStatus = [Enum].Parse(GetType(ServiceControllerStatus), File.ReadAllText(StateFile()).Trim())
+            If CurrentStatus = ServiceControllerStatus.StartPending Then
+                File.WriteAllText(StateFile(), ServiceControllerStatus.Running.ToString())
+            ElseIf CurrentStatus = ServiceControllerStatus.StopPending Then
+                File.WriteAllText(StateFile(), ServiceControllerStatus.Stopped.ToString())
+            End If
         End Sub
 
         Public Sub Start()
-            File.WriteAllText(StateFile(), ServiceControllerStatus.Running.ToString())
+            File.WriteAllText(StateFile(), ServiceControllerStatus.StartPending.ToString())
         End Sub
 
         Public Sub [Stop]()
-            File.WriteAllText(StateFile(), ServiceControllerStatus.Stopped.ToString())
+            File.WriteAllText(StateFile(), ServiceControllerStatus.StopPending.ToString())
         End Sub
 
         Private Function StateFile() As String

@@ -120,12 +120,20 @@ Public Class TrayTests
         SetService(ServiceControllerStatus.Stopped)
         Using form As TTManager = CreateTray()
             form.ServiceOperation.PerformClick()
-            Assert.Equal("Running", ServiceState())
+            Assert.Equal("TekTape Service is being started.", form.TrayIcon.Text)
+            form.ShowServiceStatus()
             Assert.Equal("TekTape Service is started.", form.TrayIcon.Text)
 
             form.ServiceOperation.PerformClick()
-            Assert.Equal("Stopped", ServiceState())
+            Assert.Equal("TekTape Service is being stopped.", form.TrayIcon.Text)
+            form.ShowServiceStatus()
             Assert.Equal("TekTape Service is stopped", form.TrayIcon.Text)
+
+            ' The service fails to start and is back at Stopped by the next tick.
+            form.ServiceOperation.PerformClick()
+            SetService(ServiceControllerStatus.Stopped)
+            form.ShowServiceStatus()
+            Assert.Equal("Cannot start TekTape Service. See application log for details.", form.TrayIcon.Text)
         End Using
     End Sub
 
@@ -135,11 +143,11 @@ Public Class TrayTests
         Using program As Process = RunProgram("Start")
             Assert.True(program.WaitForExit(15000))
         End Using
-        Assert.Equal("Running", ServiceState())
+        Assert.Equal("StartPending", ServiceState())
         Using program As Process = RunProgram("Stop")
             Assert.True(program.WaitForExit(15000))
         End Using
-        Assert.Equal("Stopped", ServiceState())
+        Assert.Equal("StopPending", ServiceState())
     End Sub
 
     <Fact>
