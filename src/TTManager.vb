@@ -243,7 +243,9 @@ Public Class TTManager
             info.Arguments = Parameter
             info.Verb = "runas"
             Process.Start(info)
-            OldStat = ServiceProcess.ServiceControllerStatus.StopPending
+            If Parameter = "Stop" Then
+                OldStat = ServiceProcess.ServiceControllerStatus.StopPending
+            End If
         Catch ex As Exception
             MsgBox("Access is denied.", MsgBoxStyle.Exclamation, "TekTape")
         End Try
