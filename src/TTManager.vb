@@ -320,9 +320,11 @@ Public Class TTManager
         Section = Section.ToLowerInvariant()
         Key = Key.ToLowerInvariant()
         For Each line As String In arr
-            If Not sect AndAlso Regex.Match(line, "^\s*\[.*\]\s*$").Success Then
+            If Regex.Match(line, "^\s*\[.*\]\s*$").Success Then
                 If Section = line.Replace("[", "").Replace("]", "").Replace(" ", "").ToLowerInvariant() Then
                     sect = True
+                Else
+                    sect = False
                 End If
             ElseIf sect AndAlso line.Contains("=") Then
                 If Key = regExKeyVal.Split(line, 2).GetValue(0).ToString().Trim().ToLowerInvariant() Then
