@@ -29,11 +29,12 @@ Namespace System.ServiceProcess
         End Property
 
         Public Sub Refresh()
-            CurrentStatus = [Enum].Parse(GetType(ServiceControllerStatus), File.ReadAllText(StateFile()).Trim())
+            Dim sPath As String = StateFile()
+            CurrentStatus = [Enum].Parse(GetType(ServiceControllerStatus), File.ReadAllText(sPath).Trim())
             If CurrentStatus = ServiceControllerStatus.StartPending Then
-                File.WriteAllText(StateFile(), ServiceControllerStatus.Running.ToString())
+                File.WriteAllText(sPath, ServiceControllerStatus.Running.ToString())
             ElseIf CurrentStatus = ServiceControllerStatus.StopPending Then
-                File.WriteAllText(StateFile(), ServiceControllerStatus.Stopped.ToString())
+                File.WriteAllText(sPath, ServiceControllerStatus.Stopped.ToString())
             End If
         End Sub
 
