@@ -27,7 +27,7 @@ Partial Class TTManager
         Me.TrayIcon = New System.Windows.Forms.NotifyIcon(Me.components)
         Me.MyContextMenuStrip = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.ServiceOperation = New System.Windows.Forms.ToolStripMenuItem()
-        Me.LauncWebConsoleToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.LaunchWebConsoleToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.CreateCountersToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ExitMenu = New System.Windows.Forms.ToolStripMenuItem()
         Me.Timer = New System.Windows.Forms.Timer(Me.components)
@@ -45,7 +45,7 @@ Partial Class TTManager
         '
         'MyContextMenuStrip
         '
-        Me.MyContextMenuStrip.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ServiceOperation, Me.LauncWebConsoleToolStripMenuItem, Me.CreateCountersToolStripMenuItem, Me.ExitMenu})
+        Me.MyContextMenuStrip.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ServiceOperation, Me.LaunchWebConsoleToolStripMenuItem, Me.CreateCountersToolStripMenuItem, Me.ExitMenu})
         Me.MyContextMenuStrip.Name = "ContextMenuStrip"
         Me.MyContextMenuStrip.Size = New System.Drawing.Size(183, 114)
         '
@@ -56,13 +56,13 @@ Partial Class TTManager
         Me.ServiceOperation.Size = New System.Drawing.Size(182, 22)
         Me.ServiceOperation.Text = "Start Service"
         '
-        'LauncWebConsoleToolStripMenuItem
+        'LaunchWebConsoleToolStripMenuItem
         '
-        Me.LauncWebConsoleToolStripMenuItem.Enabled = False
-        Me.LauncWebConsoleToolStripMenuItem.Image = Global.TTManager.My.Resources.Resources.Web
-        Me.LauncWebConsoleToolStripMenuItem.Name = "LauncWebConsoleToolStripMenuItem"
-        Me.LauncWebConsoleToolStripMenuItem.Size = New System.Drawing.Size(182, 22)
-        Me.LauncWebConsoleToolStripMenuItem.Text = "&Launch web console"
+        Me.LaunchWebConsoleToolStripMenuItem.Enabled = False
+        Me.LaunchWebConsoleToolStripMenuItem.Image = Global.TTManager.My.Resources.Resources.Web
+        Me.LaunchWebConsoleToolStripMenuItem.Name = "LaunchWebConsoleToolStripMenuItem"
+        Me.LaunchWebConsoleToolStripMenuItem.Size = New System.Drawing.Size(182, 22)
+        Me.LaunchWebConsoleToolStripMenuItem.Text = "&Launch web console"
         '
         'CreateCountersToolStripMenuItem
         '
@@ -112,7 +112,7 @@ Partial Class TTManager
     Friend WithEvents ExitMenu As ToolStripMenuItem
     Friend WithEvents Timer As Timer
     Friend WithEvents ServiceController As ServiceProcess.ServiceController
-    Friend WithEvents LauncWebConsoleToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents LaunchWebConsoleToolStripMenuItem As ToolStripMenuItem
     Friend WithEvents ImageList As ImageList
     Friend WithEvents CreateCountersToolStripMenuItem As ToolStripMenuItem
 End Class

@@ -138,7 +138,7 @@ Public Class TTManager
                             TrayIcon.Text = "TekTape Service is started."
                         End If
                         OldStat = ServiceProcess.ServiceControllerStatus.Running
-                        LauncWebConsoleToolStripMenuItem.Enabled = True
+                        LaunchWebConsoleToolStripMenuItem.Enabled = True
 
                     Case ServiceProcess.ServiceControllerStatus.Stopped
                         ServiceOperation.Text = "Start service"
@@ -150,7 +150,7 @@ Public Class TTManager
                             TrayIcon.Text = "TekTape Service is stopped"
                         End If
                         OldStat = ServiceProcess.ServiceControllerStatus.Stopped
-                        LauncWebConsoleToolStripMenuItem.Enabled = False
+                        LaunchWebConsoleToolStripMenuItem.Enabled = False
                 End Select
             Else
                 ' Reached when the status has not changed. It repaints only while the tooltip
@@ -161,13 +161,13 @@ Public Class TTManager
                     ServiceOperation.Image = ImageList.Images(1)
                     TrayIcon.Icon = StartIcon
                     TrayIcon.Text = "TekTape Service is running"
-                    LauncWebConsoleToolStripMenuItem.Enabled = True
+                    LaunchWebConsoleToolStripMenuItem.Enabled = True
                 ElseIf ServiceController.Status = ServiceProcess.ServiceControllerStatus.Stopped AndAlso TrayIcon.Text = "TekTape" Then
                     ServiceOperation.Text = "Start service"
                     ServiceOperation.Image = ImageList.Images(0)
                     TrayIcon.Icon = StopIcon
                     TrayIcon.Text = "TekTape Service is stopped"
-                    LauncWebConsoleToolStripMenuItem.Enabled = False
+                    LaunchWebConsoleToolStripMenuItem.Enabled = False
                 End If
             End If
         Catch ex1 As InvalidOperationException
@@ -251,7 +251,7 @@ Public Class TTManager
         End Try
     End Sub
 
-    Private Sub LauncWebConsoleToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LauncWebConsoleToolStripMenuItem.Click
+    Private Sub LaunchWebConsoleToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LaunchWebConsoleToolStripMenuItem.Click
         Try
             ' The file is read on each launch of the console, so edits take effect without
             ' restarting the tray tool.

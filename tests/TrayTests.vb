@@ -90,7 +90,7 @@ Public Class TrayTests
             Assert.Equal("TekTape Service is started.", form.TrayIcon.Text)
             Assert.Equal("Stop service", form.ServiceOperation.Text)
             Assert.Same(GetType(TTManager).GetField("StartIcon", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), form.TrayIcon.Icon)
-            Assert.True(form.LauncWebConsoleToolStripMenuItem.Enabled)
+            Assert.True(form.LaunchWebConsoleToolStripMenuItem.Enabled)
         End Using
     End Sub
 
@@ -106,7 +106,7 @@ Public Class TrayTests
             End While
             Assert.Equal("TekTape Service is stopped", form.TrayIcon.Text)
             Assert.Equal("Start service", form.ServiceOperation.Text)
-            Assert.False(form.LauncWebConsoleToolStripMenuItem.Enabled)
+            Assert.False(form.LaunchWebConsoleToolStripMenuItem.Enabled)
 
             File.Delete(ServiceFile)
             form.ShowServiceStatus()
@@ -154,7 +154,7 @@ Public Class TrayTests
     Public Sub WebConsoleReadsTheShippedFileAndHandsTheAddressOn()
         SetService(ServiceControllerStatus.Running)
         Using form As TTManager = CreateTray()
-            Dim texts As List(Of String) = AnswerMessageBoxes(AddressOf form.LauncWebConsoleToolStripMenuItem.PerformClick, "OK")
+            Dim texts As List(Of String) = AnswerMessageBoxes(AddressOf form.LaunchWebConsoleToolStripMenuItem.PerformClick, "OK")
             ' Mono's hand-off of a URL to the browser fails here (shared/NOTES.md); a missing or
             ' unreadable INI file would fail before it, with another message.
             Assert.Equal({"Cannot find the specified file"}, texts)
