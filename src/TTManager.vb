@@ -78,10 +78,10 @@ Public Class TTManager
         ' check must stay ahead of the single-instance check, because the tray copy is still
         ' running at that moment.
         If Environment.GetCommandLineArgs().Length > 1 Then
-            If Environment.GetCommandLineArgs().GetValue(1).ToString() = "Stop" Then
+            If Environment.GetCommandLineArgs()(1) = "Stop" Then
                 ServiceController.Stop()
                 OldStat = ServiceProcess.ServiceControllerStatus.StopPending
-            ElseIf Environment.GetCommandLineArgs().GetValue(1).ToString() = "Start" Then
+            ElseIf Environment.GetCommandLineArgs()(1) = "Start" Then
                 ServiceController.Start()
                 OldStat = ServiceProcess.ServiceControllerStatus.StartPending
             End If
@@ -327,8 +327,8 @@ Public Class TTManager
                     sect = False
                 End If
             ElseIf sect AndAlso line.Contains("=") Then
-                If Key = regExKeyVal.Split(line, 2).GetValue(0).ToString().Trim().ToLowerInvariant() Then
-                    keyVal = regExKeyVal.Split(line, 2).GetValue(1).ToString().Trim()
+                If Key = regExKeyVal.Split(line, 2)(0).Trim().ToLowerInvariant() Then
+                    keyVal = regExKeyVal.Split(line, 2)(1).Trim()
                     If keyVal <> "" Then
                         If keyVal.Length > 4096 Then
                             keyVal = keyVal.Substring(0, 4096)
