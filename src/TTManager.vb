@@ -170,10 +170,10 @@ Public Class TTManager
                     LaunchWebConsoleToolStripMenuItem.Enabled = False
                 End If
             End If
-        Catch ex1 As InvalidOperationException
+        Catch ex As InvalidOperationException
             TrayIcon.Text = "TekTape Service is not installed"
             ServiceOperation.Enabled = False
-        Catch ex2 As Exception
+        Catch ex As Exception
 
         End Try
     End Sub
